@@ -116,7 +116,7 @@ WHERE xm.FormId = FormId AND xm.DateAdded BETWEEN StartDate AND EndDate AND (App
   AND (ListId IS NULL OR xm.XModId IN (SELECT lm.XModId FROM KB_XMod_ListModules lm WHERE lm.ListId = ListId))
 ORDER BY xm.DateAdded, xm.XModId //
 
--- Paging: the matching records, in order, go into the temporary table KB_XMod_Found (XModId, Seq)
+-- Paging
 
 -- The text of a record's node named for the field, or NULL
 CREATE OR REPLACE FUNCTION KB_XMod_FieldText(InstanceData LONGTEXT, Field VARCHAR(100)) RETURNS LONGTEXT DETERMINISTIC
@@ -157,53 +157,52 @@ BEGIN
     RETURN Result;
 END //
 
+-- The records that match go into the temporary table KB_XMod_Found; the rows that it takes are the procedure's rows affected
 CREATE OR REPLACE PROCEDURE KB_XMod_FindRecords(FormId INT, ListId INT, Approved INT, DisplayDate DATETIME, Search TEXT, SearchXML LONGTEXT,
-    FilterField VARCHAR(100), FilterValue LONGTEXT, FilterMask INT, SortFieldName VARCHAR(80), SortAscending BOOLEAN, SortFieldMask INT,
-    MaxRecords INT, AddUser INT, IgnoreDisplayDate BOOLEAN, IgnoreExpiryDate BOOLEAN)
+    FilterField VARCHAR(100), FilterValue LONGTEXT, FilterMask INT, AddUser INT, IgnoreDisplayDate BOOLEAN, IgnoreExpiryDate BOOLEAN)
 BEGIN
     DECLARE ShownAt DATETIME DEFAULT IFNULL(DisplayDate, NOW());
-    DROP TEMPORARY TABLE IF EXISTS KB_XMod_Matching, KB_XMod_Found;
+    DROP TEMPORARY TABLE IF EXISTS KB_XMod_Found;
     -- the Search clause is SQL built by the caller, on the records aliased xm
-    PREPARE FindStatement FROM CONCAT('CREATE TEMPORARY TABLE KB_XMod_Matching AS SELECT xm.XModId FROM KB_XMod_Modules xm ',
+    PREPARE FindStatement FROM CONCAT('CREATE TEMPORARY TABLE KB_XMod_Found AS SELECT xm.XModId FROM KB_XMod_Modules xm ',
         'WHERE xm.FormId = ? AND (? IS NULL OR xm.Approved = ?) AND (? IS NULL OR xm.AddUser = ?) ',
         'AND (? OR xm.DisplayDate <= ?) AND (? OR xm.ExpiryDate > ?) ',
-        'AND (? IS NULL OR xm.XModId IN (SELECT lm.XModId FROM KB_XMod_ListModules lm WHERE lm.ListId = ?))',
+        'AND (? IS NULL OR xm.XModId IN (SELECT lm.XModId FROM KB_XMod_ListModules lm WHERE lm.ListId = ?)) ',
+        'AND KB_XMod_MatchSearch(xm.InstanceData, ?) AND (? IS NULL OR KB_XMod_MatchField(xm.InstanceData, ?, ?, ?))',
         IFNULL(CONCAT(' AND (', Search, ')'), ''));
-    EXECUTE FindStatement USING FormId, Approved, Approved, AddUser, AddUser, IFNULL(IgnoreDisplayDate, 0), ShownAt, IFNULL(IgnoreExpiryDate, 0), ShownAt, ListId, ListId;
+    EXECUTE FindStatement USING FormId, Approved, Approved, AddUser, AddUser, IFNULL(IgnoreDisplayDate, 0), ShownAt, IFNULL(IgnoreExpiryDate, 0), ShownAt,
+        ListId, ListId, SearchXML, FilterField, FilterField, FilterValue, FilterMask;
     DEALLOCATE PREPARE FindStatement;
-
-    CREATE TEMPORARY TABLE KB_XMod_Found AS
-    SELECT Sorted.XModId, Sorted.Seq FROM (
-        SELECT xm.XModId, ROW_NUMBER() OVER (ORDER BY
-            IF(SortAscending, SortNumber, NULL), IF(SortAscending, NULL, SortNumber) DESC,
-            IF(SortAscending, SortText, NULL), IF(SortAscending, NULL, SortText) DESC, xm.XModId) AS Seq
-        FROM (SELECT xm.XModId,
-                  IF(SortFieldName IS NULL, DATE_FORMAT(xm.DateAdded, '%Y%m%d%H%i%s'), KB_XMod_FieldText(xm.InstanceData, SortFieldName)) AS SortText,
-                  IF(SortFieldMask = 2 AND TRIM(KB_XMod_FieldText(xm.InstanceData, SortFieldName)) REGEXP '^[-+]?[0-9]*[.]?[0-9]+$',
-                      TRIM(KB_XMod_FieldText(xm.InstanceData, SortFieldName)) + 0, NULL) AS SortNumber
-              FROM KB_XMod_Modules xm JOIN KB_XMod_Matching m ON m.XModId = xm.XModId
-              WHERE KB_XMod_MatchSearch(xm.InstanceData, SearchXML)
-                AND (FilterField IS NULL OR KB_XMod_MatchField(xm.InstanceData, FilterField, FilterValue, FilterMask))) xm
-    ) Sorted WHERE MaxRecords IS NULL OR Sorted.Seq <= MaxRecords;
-    DROP TEMPORARY TABLE KB_XMod_Matching;
 END //
 
--- A page of the records found, in order
-CREATE OR REPLACE PROCEDURE KB_XMod_FoundPage(CurrentPage INT, PageSize INT)
-SELECT xm.* FROM KB_XMod_Found f JOIN KB_XMod_Modules xm ON xm.XModId = f.XModId
-WHERE f.Seq > (CurrentPage - 1) * PageSize AND f.Seq <= CurrentPage * PageSize
-ORDER BY f.Seq //
+-- A page of the records found, in order: by the text of the field SortFieldName, or its number (SortFieldMask 2), else by DateAdded;
+-- only the first MaxRecords take part
+CREATE OR REPLACE PROCEDURE KB_XMod_FoundPage(CurrentPage INT, PageSize INT, SortFieldName VARCHAR(80), SortAscending BOOLEAN, SortFieldMask INT, MaxRecords INT)
+SELECT Sorted.XModId, Sorted.PortalId, Sorted.FormId, Sorted.InstanceData, Sorted.AddUser, Sorted.UpdateUser, Sorted.DateAdded, Sorted.DateModified,
+    Sorted.DisplayDate, Sorted.ExpiryDate, Sorted.Approved
+FROM (
+    SELECT Keyed.*, ROW_NUMBER() OVER (ORDER BY
+        IF(SortAscending, SortNumber, NULL), IF(SortAscending, NULL, SortNumber) DESC,
+        IF(SortAscending, SortText, NULL), IF(SortAscending, NULL, SortText) DESC, Keyed.XModId) AS Seq
+    FROM (SELECT xm.*,
+              IF(SortFieldName IS NULL, DATE_FORMAT(xm.DateAdded, '%Y%m%d%H%i%s'), KB_XMod_FieldText(xm.InstanceData, SortFieldName)) AS SortText,
+              IF(SortFieldMask = 2 AND TRIM(KB_XMod_FieldText(xm.InstanceData, SortFieldName)) REGEXP '^[-+]?[0-9]*[.]?[0-9]+$',
+                  TRIM(KB_XMod_FieldText(xm.InstanceData, SortFieldName)) + 0, NULL) AS SortNumber
+          FROM KB_XMod_Modules xm JOIN KB_XMod_Found f ON f.XModId = xm.XModId) Keyed
+) Sorted
+WHERE Sorted.Seq > (CurrentPage - 1) * PageSize AND Sorted.Seq <= CurrentPage * PageSize AND (MaxRecords IS NULL OR Sorted.Seq <= MaxRecords)
+ORDER BY Sorted.Seq //
 
 CREATE OR REPLACE PROCEDURE KB_XMod_GetInstanceDataByPage(FormId INT, ListId INT, CurrentPage INT, PageSize INT, Approved INT, DisplayDate DATETIME,
     Search TEXT, SortFieldName VARCHAR(80), SortAscending BOOLEAN, MaxRecords INT, AddUser INT)
 BEGIN
-    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, Search, NULL, NULL, NULL, NULL, SortFieldName, SortAscending, 1, MaxRecords, AddUser, 0, 0);
-    CALL KB_XMod_FoundPage(CurrentPage, PageSize);
+    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, Search, NULL, NULL, NULL, NULL, AddUser, 0, 0);
+    CALL KB_XMod_FoundPage(CurrentPage, PageSize, SortFieldName, SortAscending, 1, MaxRecords);
 END //
 
 CREATE OR REPLACE PROCEDURE KB_XMod_GetCountOfInstanceDataRecords(FormId INT, ListId INT, Approved INT, DisplayDate DATETIME, Search TEXT, AddUser INT)
 BEGIN
-    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, Search, NULL, NULL, NULL, NULL, NULL, 1, 1, NULL, AddUser, 0, 0);
+    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, Search, NULL, NULL, NULL, NULL, AddUser, 0, 0);
     SELECT COUNT(*) FROM KB_XMod_Found;
 END //
 
@@ -211,19 +210,17 @@ CREATE OR REPLACE PROCEDURE KB_XMod_GetInstanceDataByPage2(FormId INT, ListId IN
     SearchXML LONGTEXT, FilterField VARCHAR(100), FilterValue LONGTEXT, FilterMask INT, SortFieldName VARCHAR(80), SortAscending BOOLEAN, SortFieldMask INT,
     MaxRecords INT, AddUser INT, RecordCount INT, IgnoreDisplayDate BOOLEAN, IgnoreExpiryDate BOOLEAN)
 BEGIN
-    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, NULL, SearchXML, FilterField, FilterValue, FilterMask, SortFieldName, SortAscending, SortFieldMask,
-        MaxRecords, AddUser, IgnoreDisplayDate, IgnoreExpiryDate);
-    CALL KB_XMod_FoundPage(CurrentPage, PageSize);
+    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, NULL, SearchXML, FilterField, FilterValue, FilterMask, AddUser, IgnoreDisplayDate, IgnoreExpiryDate);
+    CALL KB_XMod_FoundPage(CurrentPage, PageSize, SortFieldName, SortAscending, SortFieldMask, MaxRecords);
 END //
 
 CREATE OR REPLACE PROCEDURE KB_XMod_GetInstanceDataByPage3(FormId INT, ListId INT, CurrentPage INT, PageSize INT, Approved INT, DisplayDate DATETIME,
     SearchXML LONGTEXT, FilterField VARCHAR(100), FilterValue LONGTEXT, FilterMask INT, SortFieldName VARCHAR(80), SortAscending BOOLEAN, SortFieldMask INT,
     MaxRecords INT, AddUser INT, OUT RecordCount INT, IgnoreDisplayDate BOOLEAN, IgnoreExpiryDate BOOLEAN)
 BEGIN
-    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, NULL, SearchXML, FilterField, FilterValue, FilterMask, SortFieldName, SortAscending, SortFieldMask,
-        MaxRecords, AddUser, IgnoreDisplayDate, IgnoreExpiryDate);
-    SELECT COUNT(*) INTO RecordCount FROM KB_XMod_Found;
-    CALL KB_XMod_FoundPage(CurrentPage, PageSize);
+    CALL KB_XMod_FindRecords(FormId, ListId, Approved, DisplayDate, NULL, SearchXML, FilterField, FilterValue, FilterMask, AddUser, IgnoreDisplayDate, IgnoreExpiryDate);
+    SELECT LEAST(COUNT(*), IFNULL(MaxRecords, COUNT(*))) INTO RecordCount FROM KB_XMod_Found;
+    CALL KB_XMod_FoundPage(CurrentPage, PageSize, SortFieldName, SortAscending, SortFieldMask, MaxRecords);
 END //
 
 -- Templates
