@@ -1265,9 +1265,9 @@ Public Class SqlDataProvider
                 arParams(i) = CType(Params(i), SqlParameter)
                 If arParams(i).Direction = ParameterDirection.ReturnValue Then
                     OutputParamFound = True
+                    ScalarParamIndex = i
                     If arParams(i).SqlDbType = SqlDbType.BigInt OrElse arParams(i).SqlDbType = SqlDbType.Int Then
                         ScalarReturnFound = True
-                        ScalarParamIndex = i
                     End If
                 End If
             Next

@@ -115,6 +115,12 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub DatabaseErrorsComeBackAsSqlExceptions()
+        Dim problem As SqlException = Assert.Throws(Of SqlException)(Function() Provider.ExecuteQuery("SELECT * FROM dbo.NoSuchTable"))
+        Assert.Contains("NoSuchTable", problem.Message)
+    End Sub
+
+    <Fact>
     Public Sub CustomDataRowCommandsReturnWhatTheyGive()
         Dim portal As Integer = NewPortal()
         Dim returnValue As New SqlParameter("@RETURN_VALUE", SqlDbType.Int) With {.Direction = ParameterDirection.ReturnValue}
@@ -122,6 +128,11 @@ Public Class RuleTests
         Dim id As Object = Provider.InsertCustomDataRow("dbo.KB_XMod_Lists_Add", CommandType.StoredProcedure, params)
         Assert.Equal(id, returnValue.Value)
         Assert.Equal(Of Object)({"Custom"}, Column(Provider.GetList(id), "ListName"))
+        Dim status As New SqlParameter("@RETURN_VALUE", SqlDbType.Decimal) With {.Direction = ParameterDirection.ReturnValue}
+        Dim listId As New SqlParameter("@ListId", id)
+        Dim renamed As Object = Provider.UpdateCustomDataRow("dbo.KB_XMod_Lists_Update", CommandType.StoredProcedure,
+            New ArrayList({listId, New SqlParameter("@PortalId", portal), New SqlParameter("@ListName", "Renamed"), New SqlParameter("@ListDescription", ""), status}))
+        Assert.Equal(Of Object)({1, 1, id}, {renamed, status.Value, listId.Value})
         Assert.Null(Provider.DeleteCustomDataRow("DELETE FROM dbo.KB_XMod_Lists", CommandType.Text, Nothing))
         Provider.AddList(portal, "Other", "")
         Assert.Equal(2, Provider.UpdateCustomDataRow("UPDATE dbo.KB_XMod_Lists SET ListDescription = 'x' WHERE PortalId = @PortalId", CommandType.Text,
