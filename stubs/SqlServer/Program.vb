@@ -12,7 +12,7 @@ Module Program
         Do
             Dim client As TcpClient = listener.AcceptTcpClient()
             Dim connection As New Session(client, mariaDb & ";Allow User Variables=true")
-            Task.Run(AddressOf connection.Run)
+            Call New Threading.Thread(AddressOf connection.Run) With {.IsBackground = True}.Start()
         Loop
     End Sub
 
