@@ -200,12 +200,12 @@ Public Class SqlDataProvider
     End Sub
 
     Public Overrides Sub DeleteXMod(ByVal XModId As Integer)
-        SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        SqlHelper.ExecuteNonQuery(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Modules_DeleteModule", _
             New SqlParameter("@XModId", XModId))
     End Sub
     Public Overrides Sub DeleteXModByFormId(ByVal FormId As Integer)
-        SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        SqlHelper.ExecuteNonQuery(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Modules_DeleteByFormId", _
             New SqlParameter("@FormId", FormId))
     End Sub
@@ -690,28 +690,31 @@ Public Class SqlDataProvider
         instances = New ArrayList
 
         If Not myDataReader Is Nothing Then
-            Do While myDataReader.Read()
-                instance = New InstanceData(CStr(myDataReader("InstanceData")), CInt(myDataReader("XModId")))
-                With instance
-                    .Approved = CBool(myDataReader("Approved"))
-                    .DateAdded = CDate(myDataReader("DateAdded"))
-                    .DateModified = CDate(myDataReader("DateModified"))
-                    .AddUser = CInt(myDataReader("AddUser"))
-                    .UpdateUser = CInt(myDataReader("UpdateUser"))
-                    If Not IsDBNull(myDataReader("DisplayDate")) Then
-                        .DisplayDate = CDate(myDataReader("DisplayDate"))
-                    Else
-                        .DisplayDate = Date.MinValue
-                    End If
-                    If Not IsDBNull(myDataReader("ExpiryDate")) Then
-                        .ExpiryDate = CDate(myDataReader("ExpiryDate"))
-                    Else
-                        .ExpiryDate = Date.MaxValue
-                    End If
-                End With
-                instances.Add(instance)
-            Loop
-            If Not myDataReader.IsClosed Then myDataReader.Close()
+            Try
+                Do While myDataReader.Read()
+                    instance = New InstanceData(CStr(myDataReader("InstanceData")), CInt(myDataReader("XModId")))
+                    With instance
+                        .Approved = CBool(myDataReader("Approved"))
+                        .DateAdded = CDate(myDataReader("DateAdded"))
+                        .DateModified = CDate(myDataReader("DateModified"))
+                        .AddUser = CInt(myDataReader("AddUser"))
+                        .UpdateUser = CInt(myDataReader("UpdateUser"))
+                        If Not IsDBNull(myDataReader("DisplayDate")) Then
+                            .DisplayDate = CDate(myDataReader("DisplayDate"))
+                        Else
+                            .DisplayDate = Date.MinValue
+                        End If
+                        If Not IsDBNull(myDataReader("ExpiryDate")) Then
+                            .ExpiryDate = CDate(myDataReader("ExpiryDate"))
+                        Else
+                            .ExpiryDate = Date.MaxValue
+                        End If
+                    End With
+                    instances.Add(instance)
+                Loop
+            Finally
+                If Not myDataReader.IsClosed Then myDataReader.Close()
+            End Try
             TotalRecords = CType(cmd.Parameters("@RecordCount").Value, Integer)
         End If
 
@@ -761,7 +764,7 @@ Public Class SqlDataProvider
     End Function
 
     Public Overrides Sub ApproveXMod(ByVal XModId As Integer, Optional ByVal Approve As Boolean = True)
-        SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        SqlHelper.ExecuteNonQuery(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_ApproveXMod", _
             New SqlParameter("@XModId", XModId), _
             New SqlParameter("@Approve", IIf(Approve = True, 1, 0)))
@@ -1291,7 +1294,7 @@ Public Class SqlDataProvider
                 Return SqlHelper.ExecuteNonQuery(ConnectionString, CmdType, CmdText, arParams)
             End If
         Else
-            Return Nothing
+            Return SqlHelper.ExecuteNonQuery(ConnectionString, CmdType, CmdText)
         End If
     End Function
 

@@ -31,6 +31,11 @@ Module Fixture
         Return data.Tables(0).Rows.Cast(Of DataRow)().Select(Function(row) row(name)).ToList()
     End Function
 
+    ' The connections that the database holds open
+    Public Function Connections() As Integer
+        Return CInt(Column(Provider.ExecuteQuery("SHOW STATUS LIKE 'Threads_connected'"), "Value")(0))
+    End Function
+
     Public Function Strings(ByVal ParamArray values() As String) As ArrayList
         Return New ArrayList(values)
     End Function

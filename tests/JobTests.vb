@@ -34,6 +34,14 @@ Public Class JobTests
         Dim other As Integer = AddRecord(portal, 5, "Other")
         Provider.DeleteXModByFormId(5)
         Assert.Empty(Column(Provider.GetXMods(portal), "XModId"))
+        ' Each call hands its connection back, so calls in a row open no more of them
+        Dim connected As Integer = Connections()
+        For i As Integer = 1 To 5
+            Provider.ApproveXMod(id)
+            Provider.DeleteXMod(id)
+            Provider.DeleteXModByFormId(5)
+        Next
+        Assert.InRange(Connections(), 0, connected + 4)
     End Sub
 
     <Fact>

@@ -133,9 +133,9 @@ Public Class RuleTests
         Dim renamed As Object = Provider.UpdateCustomDataRow("dbo.KB_XMod_Lists_Update", CommandType.StoredProcedure,
             New ArrayList({listId, New SqlParameter("@PortalId", portal), New SqlParameter("@ListName", "Renamed"), New SqlParameter("@ListDescription", ""), status}))
         Assert.Equal(Of Object)({1, 1, id}, {renamed, status.Value, listId.Value})
-        Assert.Null(Provider.DeleteCustomDataRow("DELETE FROM dbo.KB_XMod_Lists", CommandType.Text, Nothing))
+        Assert.Equal(1, Provider.DeleteCustomDataRow("DELETE FROM dbo.KB_XMod_Lists WHERE PortalId = " & portal, CommandType.Text, Nothing))
         Provider.AddList(portal, "Other", "")
-        Assert.Equal(2, Provider.UpdateCustomDataRow("UPDATE dbo.KB_XMod_Lists SET ListDescription = 'x' WHERE PortalId = @PortalId", CommandType.Text,
+        Assert.Equal(1, Provider.UpdateCustomDataRow("UPDATE dbo.KB_XMod_Lists SET ListDescription = 'x' WHERE PortalId = @PortalId", CommandType.Text,
             New ArrayList({New SqlParameter("@PortalId", portal)})))
     End Sub
 
