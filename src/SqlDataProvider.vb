@@ -223,21 +223,21 @@ Public Class SqlDataProvider
         If MaxRecords <= 0 Then MaxRecords = -1
         ' Parameters in the Stored Procedure
         Dim arParams() As SqlParameter
-        Dim param1 As SqlParameter
-        Dim param2 As SqlParameter
-        Dim param3 As SqlParameter
-        Dim param4 As SqlParameter
-        Dim param5 As SqlParameter
-        Dim param6 As SqlParameter
-        Dim param7 As SqlParameter
-        Dim param8 As SqlParameter
-        Dim param9 As SqlParameter
-        Dim param10 As SqlParameter
-        Dim param11 As SqlParameter
+        Dim paramFormId As SqlParameter
+        Dim paramListId As SqlParameter
+        Dim paramCurrentPage As SqlParameter
+        Dim paramApproved As SqlParameter
+        Dim paramDisplayDate As SqlParameter
+        Dim paramSortAscending As SqlParameter
+        Dim paramAddUser As SqlParameter
+        Dim paramPageSize As SqlParameter
+        Dim paramSearch As SqlParameter
+        Dim paramSortFieldName As SqlParameter
+        Dim paramMaxRecords As SqlParameter
         ' The SQL resulting dataReader
         Dim myDataReader As IDataReader
 
-        Dim serachFilterClause As String = ""
+        Dim searchFilterClause As String = ""
         Dim filterClause As String = ""
 
         Dim sb As New System.Text.StringBuilder
@@ -290,19 +290,19 @@ Public Class SqlDataProvider
                     sb.Append(clause)
                 End If
             Next
-            serachFilterClause = sb.ToString
+            searchFilterClause = sb.ToString
         End If
 
         ' Merge the Form and Search Filter Clauses
-        If filterClause.Length > 0 And serachFilterClause.Length > 0 Then
+        If filterClause.Length > 0 And searchFilterClause.Length > 0 Then
             sb.Length = 0
-            sb.Append("(").Append(filterClause).Append(") AND (").Append(serachFilterClause).Append(")")
+            sb.Append("(").Append(filterClause).Append(") AND (").Append(searchFilterClause).Append(")")
             filterClause = sb.ToString
         ElseIf filterClause.Length > 0 Then
             ' NO-OP - Form Filter Clause is all we have
         Else
             ' there must be a search filter clause
-            filterClause = serachFilterClause
+            filterClause = searchFilterClause
         End If
 
         ' The merged clause must fit within the @Search parameter as a whole
@@ -312,22 +312,22 @@ Public Class SqlDataProvider
         End If
 
         ' Sets up SQL parameters and executes the Stored Procedure, returning the DataReader
-        param1 = New SqlParameter("@FormId", FormId)
-        param2 = New SqlParameter("@ListId", IIf(ListId = -1, DBNull.Value, ListId))
-        param3 = New SqlParameter("@CurrentPage", CurrentPage)
-        param8 = New SqlParameter("@PageSize", PageSize)
-        param4 = New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved))
-        param5 = New SqlParameter("@DisplayDate", IIf(DisplayDate = #12/31/9999#, DBNull.Value, DisplayDate))
-        param9 = New SqlParameter("@Search", SqlDbType.NVarChar, 1500)
-        param9.Value = IIf(filterClause = "", DBNull.Value, filterClause)
-        param10 = New SqlParameter("@SortFieldName", SqlDbType.NVarChar, 80)
-        param10.Value = IIf(SortFieldName = "", DBNull.Value, SortFieldName)
-        param6 = New SqlParameter("@SortAscending", SqlDbType.Bit)
-        param6.Value = IIf(FieldSortAscending, 1, 0)
-        param11 = New SqlParameter("@MaxRecords", IIf(MaxRecords = -1, DBNull.Value, MaxRecords))
-        param7 = New SqlParameter("@AddUser", IIf(AddUserId = -1, DBNull.Value, AddUserId))
+        paramFormId = New SqlParameter("@FormId", FormId)
+        paramListId = New SqlParameter("@ListId", IIf(ListId = -1, DBNull.Value, ListId))
+        paramCurrentPage = New SqlParameter("@CurrentPage", CurrentPage)
+        paramPageSize = New SqlParameter("@PageSize", PageSize)
+        paramApproved = New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved))
+        paramDisplayDate = New SqlParameter("@DisplayDate", IIf(DisplayDate = #12/31/9999#, DBNull.Value, DisplayDate))
+        paramSearch = New SqlParameter("@Search", SqlDbType.NVarChar, 1500)
+        paramSearch.Value = IIf(filterClause = "", DBNull.Value, filterClause)
+        paramSortFieldName = New SqlParameter("@SortFieldName", SqlDbType.NVarChar, 80)
+        paramSortFieldName.Value = IIf(SortFieldName = "", DBNull.Value, SortFieldName)
+        paramSortAscending = New SqlParameter("@SortAscending", SqlDbType.Bit)
+        paramSortAscending.Value = IIf(FieldSortAscending, 1, 0)
+        paramMaxRecords = New SqlParameter("@MaxRecords", IIf(MaxRecords = -1, DBNull.Value, MaxRecords))
+        paramAddUser = New SqlParameter("@AddUser", IIf(AddUserId = -1, DBNull.Value, AddUserId))
 
-        arParams = New SqlParameter() {param1, param2, param3, param8, param4, param5, param9, param10, param6, param11, param7}
+        arParams = New SqlParameter() {paramFormId, paramListId, paramCurrentPage, paramPageSize, paramApproved, paramDisplayDate, paramSearch, paramSortFieldName, paramSortAscending, paramMaxRecords, paramAddUser}
         myDataReader = SqlHelper.ExecuteReader(ConnectionString, _
                 CommandType.StoredProcedure, _
                 DatabaseOwner & ObjectQualifier & "KB_XMod_GetInstanceDataByPage", _
@@ -340,9 +340,9 @@ Public Class SqlDataProvider
                 New SqlParameter("@FormId", FormId), _
                 New SqlParameter("@ListId", IIf(ListId = -1, DBNull.Value, ListId)), _
                 New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved)), _
-                param5, _
-                param9, _
-                param7), _
+                paramDisplayDate, _
+                paramSearch, _
+                paramAddUser), _
                 Integer)
 
         If MaxRecords > 0 AndAlso TotalRecords > MaxRecords Then
@@ -740,22 +740,22 @@ Public Class SqlDataProvider
 
         ' Parameters in the Stored Procedure
         Dim arParams() As SqlParameter
-        Dim param1 As SqlParameter
-        Dim param2 As SqlParameter
-        Dim param3 As SqlParameter
-        Dim param4 As SqlParameter
-        Dim param5 As SqlParameter
+        Dim paramFormId As SqlParameter
+        Dim paramListId As SqlParameter
+        Dim paramStartDate As SqlParameter
+        Dim paramEndDate As SqlParameter
+        Dim paramApproved As SqlParameter
         ' The SQL resulting dataReader
         Dim myDataReader As IDataReader
 
         ' Sets up SQL parameters and executes the Stored Procedure, returning the DataReader
-        param1 = New SqlParameter("@FormId", FormId)
-        param2 = New SqlParameter("@ListId", IIf(ListId = -1, DBNull.Value, ListId))
-        param3 = New SqlParameter("@StartDate", StartDate)
-        param4 = New SqlParameter("@EndDate", EndDate)
-        param5 = New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved))
+        paramFormId = New SqlParameter("@FormId", FormId)
+        paramListId = New SqlParameter("@ListId", IIf(ListId = -1, DBNull.Value, ListId))
+        paramStartDate = New SqlParameter("@StartDate", StartDate)
+        paramEndDate = New SqlParameter("@EndDate", EndDate)
+        paramApproved = New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved))
 
-        arParams = New SqlParameter() {param1, param3, param4, param2, param5}
+        arParams = New SqlParameter() {paramFormId, paramStartDate, paramEndDate, paramListId, paramApproved}
         myDataReader = SqlHelper.ExecuteReader(ConnectionString, _
                 CommandType.StoredProcedure, _
                 DatabaseOwner & ObjectQualifier & "KB_XMod_GetInstanceDataByDate", _
