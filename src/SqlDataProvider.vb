@@ -104,12 +104,11 @@ Public Class SqlDataProvider
 
     Public Overrides Function GetXMod(ByVal XModId As Integer, _
     Optional ByVal PortalId As Integer = -1, Optional ByVal FormId As Integer = -1) As IDataReader
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Modules_Get", _
             New SqlParameter("@XModId", XModId), _
             New SqlParameter("@PortalId", IIf(PortalId = -1, DBNull.Value, PortalId)), _
-            New SqlParameter("@FormId", IIf(FormId = -1, DBNull.Value, FormId))), _
-            IDataReader)
+            New SqlParameter("@FormId", IIf(FormId = -1, DBNull.Value, FormId)))
     End Function
 
     Public Overrides Function GetXMods(ByVal PortalId As Integer, _
@@ -118,11 +117,10 @@ Public Class SqlDataProvider
         If Approved > eApproveNeeds.Approved Then Approved = eApproveNeeds.Approved
         If Approved < eApproveNeeds.All Then Approved = eApproveNeeds.All
 
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Modules_List", _
             New SqlParameter("@PortalId", PortalId), _
-            New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved))), _
-            IDataReader)
+            New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved)))
     End Function
 
     Public Overrides Function GetXModsByFormId(ByVal PortalId As Integer, ByVal FormId As Integer, _
@@ -131,19 +129,17 @@ Public Class SqlDataProvider
         If Approved > eApproveNeeds.Approved Then Approved = eApproveNeeds.Approved
         If Approved < eApproveNeeds.All Then Approved = eApproveNeeds.All
 
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Modules_List", _
             New SqlParameter("@PortalId", PortalId), New SqlParameter("@FormId", FormId), _
-            New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved))), _
-            IDataReader)
+            New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved)))
     End Function
 
     Public Overrides Function GetXModLists(ByVal XModId As Integer, Optional ByVal PortalId As Integer = -1) As IDataReader
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_ModuleLists_List", _
             New SqlParameter("@XModId", XModId), _
-            New SqlParameter("@PortalId", IIf(PortalId = -1, DBNull.Value, PortalId))), _
-            IDataReader)
+            New SqlParameter("@PortalId", IIf(PortalId = -1, DBNull.Value, PortalId)))
     End Function
 
     Public Overrides Function AddXMod(ByVal PortalId As Integer, ByVal FormId As Integer, ByVal InstanceData As String, ByVal AddUserId As Integer, ByVal DisplayDate As Date, ByVal ExpiryDate As Date, Optional ByVal Approved As Boolean = True) As Integer
@@ -408,7 +404,6 @@ Public Class SqlDataProvider
         End If
 
         Dim searchCondition As String = ""
-        sb = New System.Text.StringBuilder
         If (Not (SearchFields Is Nothing)) AndAlso (Not (SearchValues Is Nothing)) Then
             sb.Append("<XModSearch>")
             Dim fieldName As String
@@ -563,7 +558,7 @@ Public Class SqlDataProvider
                 fieldName = CStr(FilterFields.Item(i))
                 If i <= (FilterValues.Count - 1) Then
                     fieldValue = CStr(FilterValues.Item(i))
-                    FilterOnValue = IIf(fieldValue.Substring(0, 1) = "1", True, False)
+                    FilterOnValue = (fieldValue.Substring(0, 1) = "1")
                     fieldValue = fieldValue.Substring(1)
                 Else
                     fieldValue = ""
@@ -576,7 +571,7 @@ Public Class SqlDataProvider
                 sb.Append("</Fields>")
                 sb.Append("<Value")
                 If FilterOnValue Then
-                    sb.Append(" Mask=""2""")
+                    sb.Append(" Mask=""" & ValueMasks.FieldValue & """")
                 End If
                 sb.Append("><![CDATA[" & fieldValue & "]]></Value></Clause>")
             Next
@@ -834,28 +829,25 @@ Public Class SqlDataProvider
 #Region "Templates"
 
     Public Overrides Function GetTemplate(ByVal TemplateId As Integer) As IDataReader
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Templates_Get", _
-            New SqlParameter("@TemplateId", TemplateId)), _
-            IDataReader)
+            New SqlParameter("@TemplateId", TemplateId))
     End Function
 
     Public Overrides Function GetTemplates(ByVal PortalId As Integer, Optional ByVal TemplateType As Integer = -1) As IDataReader
 
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Templates_List", _
             New SqlParameter("@PortalId", PortalId), _
-            New SqlParameter("@TemplateType", TemplateType)), _
-            IDataReader)
+            New SqlParameter("@TemplateType", TemplateType))
     End Function
 
     Public Overrides Function GetTemplatesByTemplateKey(ByVal PortalId As Integer, ByVal TemplateKey As String) As IDataReader
 
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Templates_ListByTemplateKey", _
             New SqlParameter("@PortalId", PortalId), _
-            New SqlParameter("@TemplateKey", TemplateKey)), _
-            IDataReader)
+            New SqlParameter("@TemplateKey", TemplateKey))
     End Function
 
     Public Overrides Function AddTemplate(ByVal PortalId As Integer, ByVal TemplateName As String, ByVal TemplateType As Integer, ByVal Content As String, Optional ByVal TemplateKey As String = "", Optional ByVal FormId As Integer = -1) As Integer
@@ -893,16 +885,14 @@ Public Class SqlDataProvider
 #Region "XMod Lists"
 
     Public Overrides Function GetList(ByVal ListId As Integer) As IDataReader
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Lists_Get", _
-            New SqlParameter("@ListId", ListId)), _
-            IDataReader)
+            New SqlParameter("@ListId", ListId))
     End Function
 
     Public Overrides Function GetLists(ByVal PortalId As Integer) As IDataReader
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
-            DatabaseOwner & ObjectQualifier & "KB_XMod_Lists_List", New SqlParameter("@PortalId", PortalId)), _
-            IDataReader)
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+            DatabaseOwner & ObjectQualifier & "KB_XMod_Lists_List", New SqlParameter("@PortalId", PortalId))
     End Function
 
     Public Overrides Function GetXModsInList(ByVal ListId As Integer, _
@@ -911,11 +901,10 @@ Public Class SqlDataProvider
         If Approved > eApproveNeeds.Approved Then Approved = eApproveNeeds.Approved
         If Approved < eApproveNeeds.All Then Approved = eApproveNeeds.All
 
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_ModulesInList", _
             New SqlParameter("@ListId", ListId), _
-            New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved))), _
-            IDataReader)
+            New SqlParameter("@Approved", IIf(Approved = eApproveNeeds.All, DBNull.Value, Approved)))
     End Function
 
     Public Overrides Function AddList(ByVal PortalId As Integer, ByVal ListName As String, ByVal ListDescription As String) As Integer
@@ -962,24 +951,21 @@ Public Class SqlDataProvider
 
     Public Overrides Function GetForm(ByVal FormId As Integer, Optional ByVal PortalId As Integer = -1) As IDataReader
 
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Forms_Get", _
             New SqlParameter("@FormId", FormId), _
-            New SqlParameter("@PortalId", IIf(PortalId = -1, DBNull.Value, PortalId))), _
-            IDataReader)
+            New SqlParameter("@PortalId", IIf(PortalId = -1, DBNull.Value, PortalId)))
     End Function
 
     Public Overrides Function GetForms(ByVal PortalId As Integer) As IDataReader
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
-            DatabaseOwner & ObjectQualifier & "KB_XMod_Forms_List", New SqlParameter("@PortalId", PortalId)), _
-            IDataReader)
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+            DatabaseOwner & ObjectQualifier & "KB_XMod_Forms_List", New SqlParameter("@PortalId", PortalId))
     End Function
 
     Public Overrides Function GetFormsByFormKey(ByVal PortalId As Integer, ByVal FormKey As String) As IDataReader
-        Return CType(SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
+        Return SqlHelper.ExecuteReader(ConnectionString, CommandType.StoredProcedure, _
             DatabaseOwner & ObjectQualifier & "KB_XMod_Forms_ListByFormKey", New SqlParameter("@PortalId", PortalId), _
-            New SqlParameter("@FormKey", FormKey)), _
-            IDataReader)
+            New SqlParameter("@FormKey", FormKey))
     End Function
 
     Public Overrides Function AddForm(ByVal FormName As String, ByVal PortalId As Integer, ByVal Content As String, _
@@ -1204,17 +1190,7 @@ Public Class SqlDataProvider
         Dim ClassNameParam As New SqlParameter("@ClassName", SqlDbType.NVarChar, 255)
         Dim PortalIdParam As New SqlParameter("@PortalId", SqlDbType.Int)
 
-        TitleParam = New SqlParameter("@Title", SqlDbType.NVarChar, 255)
-        AssemblyNameParam = New SqlParameter("@AssemblyName", SqlDbType.NVarChar, 255)
-        ClassNameParam = New SqlParameter("@ClassName", SqlDbType.NVarChar, 255)
-        PortalIdParam = New SqlParameter("@PortalId", SqlDbType.Int)
-
         SystemPluginIdParam.Value = SystemPluginId
-        TitleParam.Value = Title
-        AssemblyNameParam.Value = AssemblyName
-        ClassNameParam.Value = ClassName
-        PortalIdParam.Value = PortalId
-
         TitleParam.Value = Title
         AssemblyNameParam.Value = AssemblyName
         ClassNameParam.Value = ClassName
